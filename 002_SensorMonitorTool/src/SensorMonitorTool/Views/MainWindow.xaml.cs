@@ -32,6 +32,7 @@ namespace SensorMonitorTool.Views
 
 
             this.Sensor = new Sensor();
+            OnPropertyChanged("Sensor");
             // The handler is attached before the graph panel is bound to the sensor, so no failure
             // raised during setup goes unreported.
             this.Sensor.CommunicationFailed += Sensor_CommunicationFailed;
