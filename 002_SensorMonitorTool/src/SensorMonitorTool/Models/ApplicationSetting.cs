@@ -64,7 +64,7 @@ namespace SensorMonitorTool.Models
 		public static void Load()
 		{
 			obj = (ApplicationSetting)Serialize.DeserializeFromXML(GetSettingFileName(),
-									typeof(ApplicationSetting));
+									typeof(ApplicationSetting), 0);
 			if (obj == null)
 			{
 				obj = new ApplicationSetting();

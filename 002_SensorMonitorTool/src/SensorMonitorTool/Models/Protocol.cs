@@ -23,6 +23,7 @@ namespace SensorMonitorTool.Models
     public enum ResponseType
     {
         OK = 0,
+        Type60 = 0x60,
         Unknown = 0xF0,
         CommFailed,
         OutOfRange,
