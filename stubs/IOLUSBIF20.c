@@ -25,7 +25,7 @@ typedef struct {
 
 static const char device_name[] = "IOLUSBIF20 stand-in master";
 static int next_handle = 1;   /* every IOL_Create gives a new handle */
-static int open_handle;       /* 0 while the master is closed */
+static int open_handle;       /* 0 while the master is closed; one caller opens it at a time */
 static TTransparentParameter transparent;
 
 int IOL_GetUSBDevices(uint8_t *list, int max_entries)
@@ -39,7 +39,7 @@ int IOL_GetUSBDevices(uint8_t *list, int max_entries)
 
 int IOL_Create(const char *device)
 {
-    if (device == NULL || strcmp(device, device_name) != 0)
+    if (device == NULL || strcmp(device, device_name) != 0 || open_handle != 0)
         return 0;
     open_handle = next_handle++;
     return open_handle;

@@ -134,7 +134,7 @@ namespace GraphControlTool.GraphControl
         {
             var topMargin = 0.0;
             var bottomMargin = 0.0;
-            // The first and last children are the labels for Minimum and for the top row; with no
+            // The first and last children are the labels for the top and the bottom row; with no
             // labels yet, the margins stay zero.
             if (NumberArea.Children.Count > 0)
             {
@@ -283,11 +283,11 @@ namespace GraphControlTool.GraphControl
         {
             NumberArea.Children.Clear();
             NumberArea.RowDefinitions.Clear();
-            // Divides the range into LineCount - 1 equal steps; with Minimum 0, Maximum 100 and
-            // LineCount 3 the labels are 0, 50 and 100. A LineCount of 1 divides by zero, which
-            // gives Infinity or NaN rather than throwing.
+            // Divides the range into LineCount - 1 equal steps, from Maximum at the top line down;
+            // with Minimum 0, Maximum 100 and LineCount 3 the labels are 100, 50 and 0. A
+            // LineCount of 1 divides by zero, which gives Infinity or NaN rather than throwing.
             var step = (TargetItem.Maximum - TargetItem.Minimum) / (LineCount - 1);
-            var value = TargetItem.Minimum;
+            var value = TargetItem.Maximum;
             for (int i = 0; i < LineCount; i++)
             {
                 // Every label except the first gets a stretching spacer row before it, so the
@@ -295,7 +295,7 @@ namespace GraphControlTool.GraphControl
                 if (i != 0)
                 {
                     NumberArea.RowDefinitions.Add(new RowDefinition());
-                    value += step;
+                    value -= step;
                 }
                 var tb = CreateNumberText(value);
                 // The label for the last step is built but hidden, so its row still takes space

@@ -170,11 +170,7 @@ namespace GraphControlTool.GraphControl
         #endregion
 
         #region 系列名
-        /// <summary>
-        /// This is registered under the name "ItemNameProperty", not "ItemName". Lookups by
-        /// property name must use the registered string.
-        /// </summary>
-        public static DependencyProperty ItemNameProperty = DependencyProperty.Register("ItemNameProperty", typeof(string), typeof(GraphItem), new PropertyMetadata(string.Empty));
+        public static DependencyProperty ItemNameProperty = DependencyProperty.Register("ItemName", typeof(string), typeof(GraphItem), new PropertyMetadata(string.Empty));
 
         public string ItemName
         {
@@ -192,7 +188,7 @@ namespace GraphControlTool.GraphControl
 
         #region グラフ 上下値
 
-        public static DependencyProperty MaximumProperty = DependencyProperty.Register("MaximumProperty", typeof(double), typeof(GraphItem), new PropertyMetadata(100D, OnMaximumPropertyChanged));
+        public static DependencyProperty MaximumProperty = DependencyProperty.Register("Maximum", typeof(double), typeof(GraphItem), new PropertyMetadata(100D, OnMaximumPropertyChanged));
 
         public double Maximum
         {
@@ -220,7 +216,7 @@ namespace GraphControlTool.GraphControl
             item.MaximumChanged(item, EventArgs.Empty);
         }
 
-        public static DependencyProperty MinimumProperty = DependencyProperty.Register("MinimumProperty", typeof(double), typeof(GraphItem), new PropertyMetadata(0.0, OnMinimumPropertyChanged));
+        public static DependencyProperty MinimumProperty = DependencyProperty.Register("Minimum", typeof(double), typeof(GraphItem), new PropertyMetadata(0.0, OnMinimumPropertyChanged));
 
         public double Minimum
         {

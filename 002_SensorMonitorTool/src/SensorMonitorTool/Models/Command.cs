@@ -138,8 +138,12 @@ namespace SensorMonitorTool.Models
 				Data.Position = 0;
 				var dat = Data.ReadByte();
 				// Enum.Parse accepts any numeric string, even one with no named member, so an
-				// unknown first byte still parses. Empty Data yields -1 from ReadByte.
+				// unknown first byte, or the -1 that ReadByte yields for empty Data, is a parse error.
 				type = (ResponseType)Enum.Parse(typeof(ResponseType), dat.ToString());
+				if (!Enum.IsDefined(typeof(ResponseType), type))
+				{
+					type = ResponseType.ParseError;
+				}
 			}
 			catch (Exception ex)
 			{

@@ -110,8 +110,9 @@ namespace SensorMonitorTool.Models
                         }
                     }
 
-                    drawData.Add(min);
-                    drawData.Add(max);
+                    // In time order, so the line never runs backward.
+                    drawData.Add(min.Time <= max.Time ? min : max);
+                    drawData.Add(min.Time <= max.Time ? max : min);
                 }
             }
             else

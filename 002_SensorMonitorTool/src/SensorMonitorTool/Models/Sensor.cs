@@ -526,12 +526,17 @@ namespace SensorMonitorTool.Models
             Trace.WriteLine("LoggingStop");
 
             // Sends a copy of the buffer, so the data handed to listeners is not changed when this
-            // slot is cleared on a later rotation.
+            // slot is cleared on a later rotation. The processing thread adds under the same lock.
+            List<MonitorData> data;
+            lock (((ICollection)currentBuffer).SyncRoot)
+            {
+                data = new List<MonitorData>(currentBuffer);
+            }
             this.LoggingStopped(this, 
                                 new SensorLoggingEventArgs() 
                                 {
                                     Index = currentBufferIndex,
-                                    Data = new List<MonitorData>(currentBuffer)
+                                    Data = data
                                 });
             this.IsLogging = false;
         }
@@ -1410,7 +1415,8 @@ namespace SensorMonitorTool.Models
 
                         // 記録用に加える
                         if (this.IsLogging && this.currentBuffer != null)
-                            this.currentBuffer.Add(m);
+                            lock (((ICollection)this.currentBuffer).SyncRoot)
+                                this.currentBuffer.Add(m);
 
                         // 安定度判定用データの積算(データの個数しか見ないからリセットタイミングは特に必要なし)
                         if (this.IsPersistence && this.monitorData.Count > this.persistenceStartIndex)
@@ -1481,10 +1487,11 @@ namespace SensorMonitorTool.Models
 
             double mean = sum / persistenceData.Count; // 平均値
             // For example, values 48, 50 and 52 give a mean of 50 and a spread of 4, so 100 - 4 *
-            // 100 / 50 = 92.
-            double value = 100.0 - ((max - min) * 100.0 / mean); // 最大と最小の差分の割合
+            // 100 / 50 = 92. The spread is taken against the mean's size, so values -4, -5 and -6
+            // give 60.
+            double value = 100.0 - ((max - min) * 100.0 / Math.Abs(mean)); // 最大と最小の差分の割合
             // The clamp keeps the result between 0 and 100 when the spread is larger than the
-            // mean, or when the mean is negative.
+            // mean.
             if (value < 0.0)
                 value = 0.0;
             if (value > 100.0)
@@ -1566,7 +1573,7 @@ namespace SensorMonitorTool.Models
         private void Dispose(bool disposing)
         {
             // Only this branch does any work. The order is timer first, so no new requests are
-            // queued, then the send thread, then the processing thread.
+            // queued, then the send thread, then the processing thread, then the serial link.
             if (disposing)
             {
                 // マネージ リソースを解放する。
@@ -1579,6 +1586,9 @@ namespace SensorMonitorTool.Models
 
                 // センサーデータ処理スレッドの終了
                 EndProcessingData();
+
+                // シリアル通信の切断
+                Disconnect();
             }
         }
 

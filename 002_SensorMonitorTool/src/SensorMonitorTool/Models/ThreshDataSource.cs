@@ -137,9 +137,8 @@ namespace SensorMonitorTool.Models
 
                             if (pos > 0)
                             {
-                                // The enumerator offsets by the graph's Duration, while the
-                                // indexer uses this.Duration.
-                                myTime = myTime + dataSource.Graph.Duration;
+                                // Offset by the source's Duration (ms), as in the indexer.
+                                myTime = myTime + TimeSpan.FromMilliseconds(dataSource.Duration);
                             }
 
                             var returnValue = new GraphPoint(myTime,

@@ -105,7 +105,8 @@ namespace SensorMonitorTool.Modules
         /// </summary>
         private void LoggingLoop()
         {
-            while (doLogLoop)
+            // After LoggingStop the loop runs on until what was queued before it is written.
+            while (doLogLoop || QueueLog.Count > 0)
             {
 
                 //Slightly put the wait
@@ -225,6 +226,11 @@ namespace SensorMonitorTool.Modules
             // 1 month
             DateTime dt = currentDate.AddMonths(-1);
             DirectoryInfo dir = new DirectoryInfo(LoggingRootPath + LogFolder);
+            // A folder that SetLogLevel did not make holds no old logs.
+            if (!dir.Exists)
+            {
+                return;
+            }
 
             foreach (FileInfo fi in dir.GetFiles())
             {

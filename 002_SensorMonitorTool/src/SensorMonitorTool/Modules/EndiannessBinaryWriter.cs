@@ -98,12 +98,13 @@ namespace SensorMonitorTool.Modules
 
 		/// <summary>
 		/// This writes a one-byte length prefix followed by the encoded bytes, which is the format
-		/// read by ReadString(Encoding). The prefix is the byte count cast to a byte.
+		/// read by ReadString(Encoding). Text over 255 bytes is cut to 255, so the prefix holds.
 		/// </summary>
 		public void Write(String s, Encoding enc)
 		{
-			Write((Byte)enc.GetByteCount(s));
-			Write(s, enc, enc.GetByteCount(s));
+			int count = Math.Min(enc.GetByteCount(s), Byte.MaxValue);
+			Write((Byte)count);
+			Write(s, enc, count);
 		}
 
 		/// <summary>

@@ -17,9 +17,9 @@ namespace SensorMonitorTool.Modules
 
 		public bool Initialize()
 		{
-			// A second call reuses the first instance, even if that call failed after the library
-			// object was created. In that case iolm stays null.
-			if (if20 != null)
+			// A second call reuses the master that an earlier call opened; after a failed call it
+			// looks for the master again.
+			if (iolm != null)
 			{
 				return true;
 			}
@@ -42,6 +42,7 @@ namespace SensorMonitorTool.Modules
 
 			if (iolm.IOL_Create() != clsIOLUSBIF20.eError.IOL_SUCCESS)
 			{
+				this.iolm = null;
 				return false;
 			}
 			return true;

@@ -40,7 +40,7 @@ namespace SensorMonitorTool.Modules
             byte[] bytes = new byte[str.Length / 2];
             int index = 0;
 
-            for (int i = 0; i < str.Length; i += 2)
+            for (int i = 0; i + 1 < str.Length; i += 2)
             {
                 byte b;
                 if (byte.TryParse(str.Substring(i, 2), NumberStyles.AllowHexSpecifier, null, out b))

@@ -213,8 +213,18 @@ namespace SensorMonitorTool.Modules
         private void com_DataReceived(object sender, SerialDataReceivedEventArgs e)
         {
 
-            // The size can be 0, in which case an empty array is still logged and forwarded.
-            int size = BytesToRead();
+            // The size can be 0, in which case an empty array is still logged and forwarded. A port
+            // that Disconnect closed meanwhile has nothing to read, and nothing is forwarded.
+            int size;
+            try
+            {
+                size = BytesToRead();
+            }
+            catch (Exception ex)
+            {
+                Trace.WriteLine(String.Format("{0}:{1}", ex.Message, ex.StackTrace));
+                return;
+            }
             byte[] buf = new byte[size];
             Read(buf, 0, size);
 

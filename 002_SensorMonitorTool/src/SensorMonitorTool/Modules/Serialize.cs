@@ -1,6 +1,9 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.Reflection;
+using System.Runtime.Serialization;
 using System.Xml;
 using System.Xml.Serialization;
 using System.Text;
@@ -115,8 +118,9 @@ namespace SensorMonitorTool.Modules
             {
                 try
                 {
-                    // Reading from the file
+                    // Reading from the file; only the type asked for and the types it holds are built
                     BinaryFormatter bin = new BinaryFormatter();
+                    bin.Binder = new TypeBinder(type);
                     ret = bin.Deserialize(filestream);
                 }
                 catch (Exception e)
@@ -216,6 +220,48 @@ namespace SensorMonitorTool.Modules
             }
 
             return ret;
+        }
+
+        /// <summary>
+        /// Binds the type that DeserializeFromBinary is asked for, the types of its fields, their
+        /// elements and type arguments, and refuses any other type that a file names.
+        /// </summary>
+        private sealed class TypeBinder : SerializationBinder
+        {
+            private readonly HashSet<Type> types = new HashSet<Type>();
+
+            public TypeBinder(Type type)
+            {
+                Add(type);
+            }
+
+            private void Add(Type type)
+            {
+                if (type == null || !types.Add(type))
+                {
+                    return;
+                }
+                Add(type.GetElementType());
+                foreach (var argument in type.GetGenericArguments())
+                {
+                    Add(argument);
+                }
+                foreach (var field in type.GetFields(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic))
+                {
+                    Add(field.FieldType);
+                }
+                Add(type.BaseType);
+            }
+
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                var type = Type.GetType(typeName + ", " + assemblyName);
+                if (type == null || !types.Contains(type))
+                {
+                    throw new SerializationException(typeName);
+                }
+                return type;
+            }
         }
     }
 }
