@@ -188,7 +188,7 @@ namespace SensorMonitorTool.Models
 		public CommEnableCommand() { }
         public override byte[] ToBytes()
         {
-            return new byte[] { 0x02, 0x46, 0x46, 0x46, 0x46, 0x03 };
+            return new byte[] { STX, 0x46, 0x46, 0x46, 0x46, ETX };
         }
 
 	}
@@ -202,7 +202,7 @@ namespace SensorMonitorTool.Models
 		public GetVRminCommand() { }
 		public override byte[] ToBytes()
 		{
-			return new byte[] { 0x02, 0x31, 0x30, 0x31, 0x33, 0x30, 0x33, 0x03 };
+			return new byte[] { STX, 0x31, 0x30, 0x31, 0x33, 0x30, 0x33, ETX };
 		}
 	}
 
@@ -215,7 +215,7 @@ namespace SensorMonitorTool.Models
 		public GetVRmaxCommand() { }
 		public override byte[] ToBytes()
 		{
-			return new byte[] { 0x02, 0x31, 0x30, 0x31, 0x34, 0x30, 0x34, 0x03 };
+			return new byte[] { STX, 0x31, 0x30, 0x31, 0x34, 0x30, 0x34, ETX };
 		}
 	}
 
@@ -228,7 +228,7 @@ namespace SensorMonitorTool.Models
 		public GetBasePhotolepsyCommand() { }
 		public override byte[] ToBytes()
 		{
-			return new byte[] { 0x02, 0x31, 0x30, 0x30, 0x43, 0x31, 0x43, 0x03 };
+			return new byte[] { STX, 0x31, 0x30, 0x30, 0x43, 0x31, 0x43, ETX };
 		}
 	}
 
@@ -241,7 +241,7 @@ namespace SensorMonitorTool.Models
 		public GetPhotolepsyCommand() { }
 		public override byte[] ToBytes()
 		{
-			return new byte[] { 0x02, 0x30, 0x31, 0x30, 0x31, 0x03 };
+			return new byte[] { STX, 0x30, 0x31, 0x30, 0x31, ETX };
 		}
 	}
 
@@ -254,7 +254,7 @@ namespace SensorMonitorTool.Models
 		public GetVRValueCommand() { }
 		public override byte[] ToBytes()
 		{
-			return new byte[] { 0x02, 0x30, 0x33, 0x30, 0x33, 0x03 };
+			return new byte[] { STX, 0x30, 0x33, 0x30, 0x33, ETX };
 		}
 	}
 }

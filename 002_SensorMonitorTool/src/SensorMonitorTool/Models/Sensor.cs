@@ -799,7 +799,7 @@ namespace SensorMonitorTool.Models
             if (e.EventType == ReceiveEventType.Received)
             {
                 // On success, the next calibration step is started from inside the reply handler.
-                ReceivedProc(CommunicationType.CommEnable, e.Command, -1, () =>
+                ReceivedProc(CommunicationType.CommEnable, e.Command, CommEnableCommand.REPLY_LENGTH, () =>
                 {
                     // 最小値 GetVRmin 情報取得
                     this.GetVRmin();
@@ -845,13 +845,13 @@ namespace SensorMonitorTool.Models
         {
             if (e.EventType == ReceiveEventType.Received)
             {
-                ReceivedProc(CommunicationType.GetVRmin, e.Command, 6, () =>
+                ReceivedProc(CommunicationType.GetVRmin, e.Command, GetVRminCommand.REPLY_LENGTH, () =>
                 {
                     // A reply is one leading byte, then the value from offset 1, then the
                     // checksum. For VR min, VR max and the base level the value is a 32-bit
                     // unsigned integer.
                     EndiannessBinaryReader reader = e.Command.GetReader();
-                    reader.Seek(1, SeekOrigin.Begin);
+                    reader.Seek(Command.DATA_OFFSET, SeekOrigin.Begin);
                     VRMin = reader.ReadUInt32();
 
                     // 最大値 GetVRmax 情報取得
@@ -898,10 +898,10 @@ namespace SensorMonitorTool.Models
         {
             if (e.EventType == ReceiveEventType.Received)
             {
-                ReceivedProc(CommunicationType.GetVRmax, e.Command, 6, () =>
+                ReceivedProc(CommunicationType.GetVRmax, e.Command, GetVRmaxCommand.REPLY_LENGTH, () =>
                 {
                     EndiannessBinaryReader reader = e.Command.GetReader();
-                    reader.Seek(1, SeekOrigin.Begin);
+                    reader.Seek(Command.DATA_OFFSET, SeekOrigin.Begin);
                     VRMax = reader.ReadUInt32();
 
                     // 基準位置 GetBasePhotolepsy 情報取得
@@ -948,10 +948,10 @@ namespace SensorMonitorTool.Models
         {
             if (e.EventType == ReceiveEventType.Received)
             {
-                ReceivedProc(CommunicationType.GetBasePhotolepsy, e.Command, 6, () =>
+                ReceivedProc(CommunicationType.GetBasePhotolepsy, e.Command, GetBasePhotolepsyCommand.REPLY_LENGTH, () =>
                 {
                     EndiannessBinaryReader reader = e.Command.GetReader();
-                    reader.Seek(1, SeekOrigin.Begin);
+                    reader.Seek(Command.DATA_OFFSET, SeekOrigin.Begin);
                     BasePhotolepsy = reader.ReadUInt32();
 
                     // 光電粘膜 測定前の初期化処理
@@ -1177,10 +1177,10 @@ namespace SensorMonitorTool.Models
                 Command cmd = e.Command;
                 MonitorData data = e.Arg as MonitorData;
 
-                ReceivedProc(CommunicationType.GetPhotolepsy, cmd, 6, () =>
+                ReceivedProc(CommunicationType.GetPhotolepsy, cmd, GetPhotolepsyCommand.REPLY_LENGTH, () =>
                 {
                     EndiannessBinaryReader reader = cmd.GetReader();
-                    reader.Seek(1, SeekOrigin.Begin);
+                    reader.Seek(Command.DATA_OFFSET, SeekOrigin.Begin);
                     // The reply holds two boolean bytes and then a 16-bit level. The two flags go
                     // straight to the bound properties, while the level is stored on the sample.
                     IsLightReceiving = reader.ReadBoolean();
@@ -1244,10 +1244,10 @@ namespace SensorMonitorTool.Models
                 MonitorData data = e.Arg as MonitorData;
 
                 // Expects a 4-byte reply: one leading byte, a 16-bit VR value, and the checksum.
-                ReceivedProc(CommunicationType.GetVRValue, cmd, 4, () =>
+                ReceivedProc(CommunicationType.GetVRValue, cmd, GetVRValueCommand.REPLY_LENGTH, () =>
                 {
                     EndiannessBinaryReader reader = cmd.GetReader();
-                    reader.Seek(1, SeekOrigin.Begin);
+                    reader.Seek(Command.DATA_OFFSET, SeekOrigin.Begin);
                     data.VRValue = reader.ReadUInt16();
                     // commData is shared with ProcessDataJob, so adding to it is done under its
                     // SyncRoot.
