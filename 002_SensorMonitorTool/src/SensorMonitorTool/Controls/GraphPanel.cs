@@ -250,7 +250,7 @@ namespace SensorMonitorTool.Controls
             item.Maximum = 120.0;
             item.Minimum = -20.0;
             item.LineColor = new System.Windows.Media.SolidColorBrush(ApplicationSetting.Object.PersistenceGraphColor.Color);
-            item.LineThickness = 3.0;
+            item.LineThickness = GRAPHLINE_THICKNESS;
             item.IsLineVisible = true;
             item.DataSource = new PersistenceDataSource(id, sensor, startIndex, DataSourceType.Photolepsy)
             {
@@ -370,7 +370,7 @@ namespace SensorMonitorTool.Controls
             item.Maximum = 120.0;
             item.Minimum = -20.0;
             item.LineColor = new System.Windows.Media.SolidColorBrush(ApplicationSetting.Object.GetLoggingGraphColor(id).Color);
-            item.LineThickness = 3.0;
+            item.LineThickness = GRAPHLINE_THICKNESS;
             item.IsLineVisible = true;
             item.DataSource = new LoggingDataSource(id, data, Duration)
             {
@@ -513,7 +513,7 @@ namespace SensorMonitorTool.Controls
             if (redrawTimer == null)
             {
                 this.redrawTimer = new System.Timers.Timer();
-                this.redrawTimer.Interval = (double)ApplicationSetting.Object.GraphRedrawInterval;
+                this.redrawTimer.Interval = ApplicationSetting.Object.GraphRedrawInterval;
                 this.redrawTimer.Elapsed += new System.Timers.ElapsedEventHandler(redrawTimer_Elapsed);
             }
             this.redrawTimer.Start();

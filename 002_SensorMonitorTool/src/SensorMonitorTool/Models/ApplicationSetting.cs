@@ -325,7 +325,7 @@ namespace SensorMonitorTool.Models
 			var monint = MonitoringInterval;
 			if (MonitoringInterval < Min_MonitoringInterval) { MonitoringInterval = Min_MonitoringInterval; }
 			if (MonitoringInterval > Max_MonitoringInterval) { MonitoringInterval = Max_MonitoringInterval; }
-			MonitoringInterval = (int)Math.Round(MonitoringInterval / 10, 0, MidpointRounding.AwayFromZero) * Default_PersistenceGraphCountMax;
+			MonitoringInterval = (int)Math.Round(MonitoringInterval / 10, 0, MidpointRounding.AwayFromZero) * 10;
 			// This line is traced on every load, even when the value did not change.
 			System.Diagnostics.Trace.WriteLine(string.Format("MonitoringInterval {0} => {1}", monint, MonitoringInterval));
 

@@ -58,10 +58,10 @@ namespace SensorMonitorTool.Models
         /// </summary>
         public void Round()
         {
-            // The threshold is clamped to PHOTOLEPSY_MIN at the low end and THRESHOLD_MAX at the
-            // high end; both lower limits are -10.
-            if (this.Threshold < PHOTOLEPSY_MIN)
-                Threshold = PHOTOLEPSY_MIN;
+            // The threshold is clamped to THRESHOLD_MIN at the low end and THRESHOLD_MAX at the
+            // high end.
+            if (this.Threshold < THRESHOLD_MIN)
+                Threshold = THRESHOLD_MIN;
             if (this.Threshold > THRESHOLD_MAX)
                 Threshold = THRESHOLD_MAX;
             // Clamps the graph value to the range -10 to 100; for example 120 becomes 100.
