@@ -46,7 +46,7 @@ namespace GraphControlTool.GraphControl
                 // The colour is packed as ARGB, for example A=255, R=0, G=0, B=255 gives
                 // 0xFF0000FF. With A at 128 or above the int is negative, which FromArgb(int)
                 // accepts.
-                var colorValue = ((color.A << 24) | (graphItem.LineColor.Color.R << 16) | (graphItem.LineColor.Color.G << 8) | (graphItem.LineColor.Color.B << 0));
+                var colorValue = ((color.A << 24) | (color.R << 16) | (color.G << 8) | (color.B << 0));
                 // The old GDI brush is disposed before being replaced so its handle is released.
                 graphItem.ClassicBrush.Dispose();
                 graphItem.ClassicBrush = new System.Drawing.SolidBrush(System.Drawing.Color.FromArgb(colorValue));

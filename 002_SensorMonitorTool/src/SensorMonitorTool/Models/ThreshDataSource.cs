@@ -133,7 +133,7 @@ namespace SensorMonitorTool.Models
                     {
                         try
                         {
-                            var myTime = TimeSpan.FromTicks(dataSource.Graph.startTime.Ticks);
+                            var myTime = dataSource.Graph.startTime;
 
                             if (pos > 0)
                             {

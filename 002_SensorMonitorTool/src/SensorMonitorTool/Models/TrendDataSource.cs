@@ -52,9 +52,8 @@ namespace SensorMonitorTool.Models
                 {
                     if (trendDataSource.Sensor == null) return new GraphPoint();
                     var data = trendDataSource.Sensor.MonitorData[(int)pos];
-                    var time = data.Time;
 
-                    var retVal = new GraphPoint(time, trendDataSource.GetValue(data));
+                    var retVal = new GraphPoint(data.Time, trendDataSource.GetValue(data));
                     // Reading Current also moves the mark, so a partial enumeration resumes from
                     // the last item read.
                     trendDataSource.oldIndex = pos;
@@ -137,7 +136,7 @@ namespace SensorMonitorTool.Models
                 var monitor = Sensor.MonitorData.LastOrDefault();
                 if (monitor != null)
                 {
-                    return (double)monitor.Threshold;
+                    return monitor.Threshold;
                 }
             }
             return 0d;

@@ -26,7 +26,7 @@ namespace SensorMonitorTool.Modules
 			// of them.
 			if (this.MachineEndian != this.Endian)
 			{
-				Array.Reverse((Array)dat);
+				Array.Reverse(dat);
 			}
 			return dat;
 		}

@@ -25,7 +25,7 @@ namespace SensorMonitorTool.Modules
 			// afterwards.
 			if (this.MachineEndian != this.Endian)
 			{
-				Array.Reverse((Array)buffer);
+				Array.Reverse(buffer);
 			}
 			this.Write(buffer);
 		}
@@ -92,7 +92,7 @@ namespace SensorMonitorTool.Modules
 		{
 			foreach (var ch in chars)
 			{
-				Write((char)ch);
+				Write(ch);
 			}
 		}
 

@@ -59,7 +59,7 @@ namespace SensorMonitorTool.Modules
         /// <returns></returns>
         public static byte AsciiToByte(byte[] bs, int index)
         {
-            string str = (Encoding.ASCII.GetString(bs));
+            string str = Encoding.ASCII.GetString(bs);
             byte ret = 0;
             byte.TryParse(str.Substring(index, 2), NumberStyles.AllowHexSpecifier, null, out ret);
 
