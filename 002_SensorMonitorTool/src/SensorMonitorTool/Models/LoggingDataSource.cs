@@ -166,12 +166,12 @@ namespace SensorMonitorTool.Models
                 }
 
                 count = dataSource.drawData.Count;
-                long tmp = count - this.dataSource.oldIndex;
-                if (tmp > count)
+                long countDelta = count - this.dataSource.oldIndex;
+                if (countDelta > count)
                 {
-                    tmp = count;
+                    countDelta = count;
                 }
-                pos = count - tmp - 1;
+                pos = count - countDelta - 1;
                 this.dataSource.oldIndex = count;
             }
 
@@ -189,15 +189,15 @@ namespace SensorMonitorTool.Models
                             double dblNormalizationTime = ((data.Time.TotalMilliseconds - dataSource.minTime) * dataSource.Duration) / (dataSource.maxTime - dataSource.minTime);
 
                             #region Does not exceed the maximum time out-of-bounds
-                            TimeSpan ts1 = TimeSpan.FromTicks(dataSource.Graph.startTime.Ticks + TimeSpan.FromMilliseconds(dblNormalizationTime).Ticks);
-                            TimeSpan ts2 = TimeSpan.FromTicks(dataSource.Graph.startTime.Ticks + dataSource.Graph.Duration.Ticks);
-                            if (ts1.Ticks > ts2.Ticks)
+                            TimeSpan time = TimeSpan.FromTicks(dataSource.Graph.startTime.Ticks + TimeSpan.FromMilliseconds(dblNormalizationTime).Ticks);
+                            TimeSpan endTime = TimeSpan.FromTicks(dataSource.Graph.startTime.Ticks + dataSource.Graph.Duration.Ticks);
+                            if (time.Ticks > endTime.Ticks)
                             {
-                                ts1 = ts2;
+                                time = endTime;
                             }
                             #endregion
 
-                            GraphPoint point = new GraphPoint(ts1, data.PhotolepsyPct);
+                            GraphPoint point = new GraphPoint(time, data.PhotolepsyPct);
 
                             dataSource.oldIndex = pos;
 

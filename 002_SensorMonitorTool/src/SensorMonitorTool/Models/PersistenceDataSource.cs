@@ -61,18 +61,17 @@ namespace SensorMonitorTool.Models
                         // pos is relative to StartIndex, so it is turned into an absolute index
                         // into MonitorData.
                         var monitor = dataSource.Sensor.MonitorData[dataSource.GetAbsoluteIndex((int)pos)];
-                        var t1 = dataSource.Sensor.MonitorData[dataSource.StartIndex].Time;
-                        var t2 = monitor.Time;
-                        var t3 = new TimeSpan(t2.Ticks - t1.Ticks);
+                        var startTime = dataSource.Sensor.MonitorData[dataSource.StartIndex].Time;
+                        var elapsed = new TimeSpan(monitor.Time.Ticks - startTime.Ticks);
 
                         // Elapsed time is measured from the first point in the range and capped at
                         // Duration, so points never plot past the end of the time axis.
-                        if (t3.TotalMilliseconds > dataSource.Duration)
+                        if (elapsed.TotalMilliseconds > dataSource.Duration)
                         {
-                            t3 = TimeSpan.FromMilliseconds(dataSource.Duration);
+                            elapsed = TimeSpan.FromMilliseconds(dataSource.Duration);
 
                         }
-                        var p = new GraphPoint(t3, dataSource.GetValue(monitor));
+                        var p = new GraphPoint(elapsed, dataSource.GetValue(monitor));
 
                         // Reading Current moves the shared oldIndex forward, so the next
                         // enumerator resumes from here.

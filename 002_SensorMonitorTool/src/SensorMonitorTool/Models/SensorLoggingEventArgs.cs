@@ -6,7 +6,7 @@ namespace SensorMonitorTool.Models
     public class SensorLoggingEventArgs : System.EventArgs
     {
         /// <summary>
-        /// Index of the first entry in Data within the sensor's full record.
+        /// The log buffer that held the recording, 0 to Sensor.LOGGING_BUFFER_COUNT - 1.
         /// </summary>
         public int Index { get; set; }
 

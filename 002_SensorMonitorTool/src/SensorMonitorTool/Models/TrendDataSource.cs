@@ -33,16 +33,16 @@ namespace SensorMonitorTool.Models
                 count = trendDataSource.Sensor.MonitorData.Count;
                 // Number of new readings since the last pass. If oldIndex is negative the delta
                 // would exceed count, so it is capped to replay everything.
-                long count_detla = count - this.trendDataSource.oldIndex;
-                if (count_detla > count)
+                long countDelta = count - this.trendDataSource.oldIndex;
+                if (countDelta > count)
                 {
-                    count_detla = count;
+                    countDelta = count;
                 }
 
                 // pos sits one before the first new item, because MoveNext increments before
                 // Current is read. Example: count 10, oldIndex 7 gives delta 3, pos 6, then items
                 // 7, 8, 9 are yielded.
-                pos = count - count_detla - 1;
+                pos = count - countDelta - 1;
                 this.trendDataSource.oldIndex = count;
             }
 
