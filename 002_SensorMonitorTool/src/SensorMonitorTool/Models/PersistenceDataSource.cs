@@ -157,10 +157,8 @@ namespace SensorMonitorTool.Models
             return 0;
         }
 
-        // ① GetEnumeratorを実装
         public IEnumerator GetEnumerator() { return new DataSourceEnumerator(this); }
 
-        // ② インデクサを実装
         public GraphPoint this[int index]
         {
 
@@ -178,7 +176,6 @@ namespace SensorMonitorTool.Models
             }
         }
 
-        // ③ Countプロパティを実装
         public int Count { get { return EndIndex - StartIndex + 1; } }
 
         /// <summary>
